@@ -76,7 +76,8 @@ Public Const NumBits As Integer = 128
  Private Const Component_Pattern_RE As String = "^([0-9]{6})$"
 
 
- Public Const UriRegexPatternTagBody As String = Filter_Value_Pattern_RE + "\." +  _
+ ' The field patterns are joined without their own ^ and $ anchors.
+ Public Shared ReadOnly UriRegexPatternTagBody As String = (Filter_Value_Pattern_RE + "\." +  _
                                         Tag_Type_Pattern_RE + "\." +  _
                                         Color_Code_Pattern_RE + "\." +  _
                                         Style_Code_Pattern_RE + "\." +  _
@@ -86,21 +87,20 @@ Public Const NumBits As Integer = 128
                                         Width_32nd_Pattern_RE + "\." +  _
                                         Job_Prefix_Pattern_RE + "\." +  _
                                         Job_Suffix_1_Pattern_RE + "\." +  _
-                                         "\." +  _
                                         Job_Suffix_2_Pattern_RE + "\." +  _
                                         Assembly_Prefix_Pattern_RE + "\." +  _
                                         Assembly_Suffix_Pattern_RE + "\." +  _
-                                        Component_Pattern_RE
+                                        Component_Pattern_RE).Replace("^", "").Replace("$", "")
  ''' <summary>
  ''' The prefix is matched case-insensitively, but (?-i) makes the body case-sensitive, so suffix
  ''' letters must be upper-case A to Z.
  ''' </summary>
- Public Const UriRegexPatternTag As String = "^(?i)" + UriRegexPatternPrefix + "(?-i)" + UriRegexPatternTagBody + "$"
+ Public Shared ReadOnly UriRegexPatternTag As String = "^(?i)" + UriRegexPatternPrefix + "(?-i)" + UriRegexPatternTagBody + "$"
   ''' <summary>
   ''' Accepts the form without the leading "urn:napex:tag:"; ParseTagEncodingURI prepends it
   ''' before matching the full pattern.
   ''' </summary>
-  Public Const UriRegexPatternTagShort As String = "^(?i)" + UriTagType + ":(?-i)" + UriRegexPatternTagBody + "$"
+  Public Shared ReadOnly UriRegexPatternTagShort As String = "^(?i)" + UriTagType + ":(?-i)" + UriRegexPatternTagBody + "$"
 
 
  ''' <summary>
@@ -627,7 +627,7 @@ Public Shared Function ParseTagEncodingURI(Uri As String) As DorreLio128
    Dim uriMatch As Match = Regex.Match(Uri, UriRegexPatternTag)
    If uriMatch.Success Then
       Dim splitUri() As String = Uri.Split(":"c)
-      Dim partOfInterest As String = splitUri(5)
+      Dim partOfInterest As String = splitUri(4)
          Dim vals() As String = partOfInterest.Split("."c)
 
         Dim filterVal As FilterValues = CType(vals(0), Byte)
@@ -644,7 +644,7 @@ Public Shared Function ParseTagEncodingURI(Uri As String) As DorreLio128
         Dim JobSuffix2 As UShort = CType(vals(10), UInteger)
         Dim AssemblyPrefix As UShort = CType(vals(11), UInteger)
         Dim AssemblySuffix As String = CType(vals(12), String)
-        Dim Component As UShort = CType(vals(13), UInteger)
+        Dim Component As UInteger = CType(vals(13), UInteger)
 
          Try
            Return New DorreLio128(filterVal, TagType, ColorCode, StyleCode, HeightIN, Height32nd, WidthIN, Width32nd, _
@@ -834,5 +834,28 @@ Protected Friend Sub New(Gen2PC As UShort, EPCData As UShort())
      End Select
    InitNApexTag(NumBits, Gen2PC, EPCData)
  End Sub
+
+''' <summary>
+''' Builds a tag from its fields, as ParseTagEncodingURI reads them; each setter checks its range.
+''' </summary>
+Public Sub New(filterVal As FilterValues, TagType As UShort, ColorCode As UShort, StyleCode As UShort, _
+               HeightIN As UShort, Height32nd As UShort, WidthIN As UShort, Width32nd As UShort, _
+               JobPrefix As UInteger, JobSuffix1 As String, JobSuffix2 As UShort, _
+               AssemblyPrefix As UShort, AssemblySuffix As String, Component As UInteger)
+   Me.New(FilterValueToGen2PC(filterVal), New UShort(NumBits \ 16 - 1) {})
+   Me.TagType = TagType
+   Me.ColorCode = ColorCode
+   Me.StyleCode = StyleCode
+   Me.HeightIN = HeightIN
+   Me.Height32nd = Height32nd
+   Me.WidthIN = WidthIN
+   Me.Width32nd = Width32nd
+   Me.JobPrefix = JobPrefix
+   Me.JobSuffix1 = JobSuffix1
+   Me.JobSuffix2 = JobSuffix2
+   Me.AssemblyPrefix = AssemblyPrefix
+   Me.AssemblySuffix = AssemblySuffix
+   Me.Component = Component
+End Sub
 
 End Class
