@@ -19,6 +19,11 @@ Namespace NorthernApex.Logger
         ''' </summary>
         Public Shared Property VerboseLoggingEnabled As Boolean
 
+        ''' <summary>
+        ''' This logger writes at once; it has no deferred mode.
+        ''' </summary>
+        Public Shared Property DeferredLoggingEnabled As Boolean
+
         Public Shared Sub LogMsg(level As LogLevel, format As String, ParamArray args As Object())
             If VerboseLoggingEnabled Then LogMsgUncond(level, format, args)
         End Sub

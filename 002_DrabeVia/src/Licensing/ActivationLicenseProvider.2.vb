@@ -53,7 +53,7 @@ Partial Friend Class ActivationLicenseProvider
         Friend Shared Label28 As String = "sg"
     End Class
 
-    Friend Class LicenseData
+    Friend Class LicenseState
         ''' <summary>
         ''' The dates default to today at midnight, and MinDate to a fixed early date. A record
         ''' lacking a date key keeps these values after loading.
@@ -77,7 +77,7 @@ Partial Friend Class ActivationLicenseProvider
             Dim data() As Byte = Convert.FromBase64String(c)
 
             ' Расшифрование строки
-            Dim alg As SymmetricAlgorithm = StringResources.StringTable.NxGv71N3km()
+            Dim alg As SymmetricAlgorithm = StringResources.StringTable.CreateSymmetricAlgorithm()
             ' CBC is set on both sides. The decryptor must get the same key and IV that
             ' CreateEncryptor received in SaveEncrypted.
             alg.Mode = CipherMode.CBC
@@ -221,7 +221,7 @@ Partial Friend Class ActivationLicenseProvider
             ' Text is written as UTF-16 so LoadEncrypted can decode it with the same encoding.
             Dim c1() As Byte = Encoding.Unicode.GetBytes(buffer)
             ' Encrypt the string
-            Dim alg As SymmetricAlgorithm = StringResources.StringTable.NxGv71N3km()
+            Dim alg As SymmetricAlgorithm = StringResources.StringTable.CreateSymmetricAlgorithm()
             alg.Mode = CipherMode.CBC
             Dim enc As ICryptoTransform = alg.CreateEncryptor(c, e)
             Dim stream1 As New MemoryStream()
@@ -291,6 +291,7 @@ Partial Friend Class ActivationLicenseProvider
         Friend UseSignature As Boolean
         Friend CheckClock As Boolean
         Friend AllowRenewal As Boolean = True
+        Friend Option00 As Boolean
         Friend Option01 As Boolean
         Friend Option02 As Boolean
         Friend AutoRefresh As Boolean = True
@@ -337,6 +338,8 @@ Partial Friend Class ActivationLicenseProvider
         Friend Option31 As Boolean = True
         Friend Option32 As Boolean = True
         Friend Option33 As Boolean = True
+        Friend Option34 As Boolean
+        Friend Option35 As Boolean
         Friend MessageText01 As String = "Control_License"
         Friend MessageText02 As String = "AssetBrowser_License"
         Friend MessageText03 As String = "DataGridView_License"
@@ -348,6 +351,8 @@ Partial Friend Class ActivationLicenseProvider
         Friend MessageText09 As String = "SchedulerEnhancement_License"
         Friend MessageText10 As String = "TreeListEnhancement_License"
         Friend MessageText11 As String = "Workflow_License"
+        Friend MessageText12 As String = ""
+        Friend ExpiryDate As Date
         Friend WarnBeforeExpiry As Boolean = True
         Friend ExpiryWarningDays As Integer = 90
         Friend StatusText As String = ""
@@ -374,7 +379,7 @@ Partial Friend Class ActivationLicenseProvider
                 p = br.ReadBytes(CType(ms.Length - 4 - d.Length, Integer))
                 br.Close()
 
-                If aaMTU9fbWk(hopTRgqoSN(StringResources.StringTable.GndviGVx5S(13352), 2048), p, d) = True Then
+                If ActivationLicenseProvider.VerifySignature(hopTRgqoSN(StringResources.StringTable.GndviGVx5S(13352), 2048), p, d) = True Then
                     Return True
                 Else
                     Return False
@@ -388,7 +393,7 @@ Partial Friend Class ActivationLicenseProvider
         ''' A block is one length byte (0 to 255) followed by that many bytes. c is advanced past
         ''' both, so consecutive calls walk a packed array. An index past the end throws.
         ''' </summary>
-        Private Shared Function ReadBlock(ByRef c As Integer, ByVal e() As Byte) As Byte()
+        Private Shared Function ReadKeyPart(ByRef c As Integer, ByVal e() As Byte) As Byte()
             Dim s() As Byte = New Byte(CType(e(c), Integer) - 1) {}
             Array.Copy(e, c + 1, s, 0, s.Length)
             c = c + 1 + s.Length

@@ -3,6 +3,7 @@ Option Explicit On
 
 
 Namespace DrabeVia.Customer.Mgmnt
+    <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
     Partial Public Class frmMenu
         Inherits System.Windows.Forms.Form
 
