@@ -6,16 +6,7 @@ Imports DrabeVia.DorreLio.TagStructure
 Module Program
     Sub Main(args As String())
         For Each arg As String In args
-            Dim tag As DorreLio128 = Nothing
-            If Not DorreLio128.TryParseTagEncodingURI(arg, tag) Then
-                tag = DorreLio128.TryConvertRawURItoDorreLio128(arg)
-            End If
-            If tag Is Nothing Then
-                Try
-                    tag = DorreLio128.TryConvertTagHexToDorreLio128(arg)
-                Catch ex As ArgumentException
-                End Try
-            End If
+            Dim tag As DorreLio128 = Decode(arg)
             If tag Is Nothing Then
                 Console.WriteLine("{0}: not a DorreLio-128 tag", arg)
             Else
@@ -23,4 +14,16 @@ Module Program
             End If
         Next
     End Sub
+
+    Private Function Decode(text As String) As DorreLio128
+        Dim tag As DorreLio128 = Nothing
+        Try
+            If DorreLio128.TryParseTagEncodingURI(text, tag) Then Return tag
+            tag = If(DorreLio128.TryConvertRawURItoDorreLio128(text), DorreLio128.TryConvertTagHexToDorreLio128(text))
+            Return If(tag IsNot Nothing AndAlso tag.IsValid(), tag, Nothing)
+        Catch ex As Exception
+            ' An AFI outside 0x08 to 0x0A, or a field that does not decode.
+            Return Nothing
+        End Try
+    End Function
 End Module

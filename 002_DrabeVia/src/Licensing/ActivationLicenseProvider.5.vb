@@ -28,7 +28,7 @@ Partial Friend Class ActivationLicenseProvider
             End If
             Return New ActivationLicense(cache.Message)
         End If
-        If allowExceptions Then Throw New LicenseException(type, instance)
+        If allowExceptions Then Throw New LicenseException(type, instance, "No licence can be granted for " & type.FullName)
         Return Nothing
     End Function
 

@@ -7,8 +7,8 @@ Public Class frmOptions
     Inherits Form
 
     Friend WithEvents gridSettings As New PropertyGrid With {.Dock = DockStyle.Fill, .ToolbarVisible = False}
-    Friend WithEvents btnOK As New Button With {.Text = "OK", .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right, .Location = New Point(316, 8), .DialogResult = DialogResult.OK}
-    Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right, .Location = New Point(397, 8), .DialogResult = DialogResult.Cancel}
+    Friend WithEvents btnOK As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
+    Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
 
     ''' <summary>
     ''' The menu passes False after the password check, which gives this full, editable dialog.
@@ -17,8 +17,8 @@ Public Class frmOptions
         Text = "Settings"
         StartPosition = FormStartPosition.CenterParent
         ClientSize = New Size(484, 461)
-        Dim buttons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
-        buttons.Controls.AddRange({btnOK, btnCancel})
+        Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 36, .FlowDirection = FlowDirection.RightToLeft}
+        buttons.Controls.AddRange({btnCancel, btnOK})
         Controls.Add(gridSettings)
         Controls.Add(buttons)
         AcceptButton = btnOK
