@@ -7,6 +7,7 @@ Public Class ConfigTests
     <Fact>
     Public Sub UnreadableConfigurationIsMovedAsideAndRecreated()
         Dim folder As String = Path.GetDirectoryName(ConfigFile)
+        App.Configuration.Write()
         Dim before = Directory.GetFiles(folder, "Configuration_*.xml")
         Dim unreadable As String = File.ReadAllText(ConfigFile).Replace("""MessageTimeOut_Seconds"" value=""0""", """MessageTimeOut_Seconds"" value=""soon""")
         File.WriteAllText(ConfigFile, unreadable)

@@ -3,7 +3,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The program keeps its settings in one machine-wide file, and its forms share one display, so
-''' these tests run one at a time, and the file is put back as it was when they end.
+''' these tests run one at a time, and the file is put back as it was (or removed) when they end.
 ''' </summary>
 <CollectionDefinition("Program")>
 Public Class ProgramCollection
@@ -13,7 +13,7 @@ Public Class ProgramCollection
     Private ReadOnly mSaved As Byte() = If(File.Exists(mConfigFile), File.ReadAllBytes(mConfigFile), Nothing)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If mSaved IsNot Nothing Then File.WriteAllBytes(mConfigFile, mSaved)
+        If mSaved Is Nothing Then File.Delete(mConfigFile) Else File.WriteAllBytes(mConfigFile, mSaved)
     End Sub
 End Class
 
