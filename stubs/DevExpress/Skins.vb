@@ -5,10 +5,7 @@ Namespace DevExpress.Skins
         Private Sub New()
         End Sub
 
-        Public Shared Property FormSkinsEnabled As Boolean
-
         Public Shared Sub EnableFormSkins()
-            FormSkinsEnabled = True
         End Sub
     End Class
 End Namespace
@@ -17,7 +14,7 @@ Namespace DevExpress.LookAndFeel
     Public Class UserLookAndFeel
         Public Shared ReadOnly Property [Default] As New UserLookAndFeel()
 
-        Public Property SkinName As String = "DevExpress Style"
+        Public Property SkinName As String
 
         Public Sub SetSkinStyle(skinName As String)
             Me.SkinName = skinName
