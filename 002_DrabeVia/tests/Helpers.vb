@@ -9,11 +9,10 @@ Imports Xunit
 Public Class ProgramCollection
     Implements ICollectionFixture(Of ProgramCollection), IDisposable
 
-    Private ReadOnly mConfigFile As String = Path.Combine(Globals.GetAppDataFolder(), "Configuration.xml")
-    Private ReadOnly mSaved As Byte() = If(File.Exists(mConfigFile), File.ReadAllBytes(mConfigFile), Nothing)
+    Private ReadOnly mSaved As Byte() = If(File.Exists(ConfigFile), File.ReadAllBytes(ConfigFile), Nothing)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If mSaved Is Nothing Then File.Delete(mConfigFile) Else File.WriteAllBytes(mConfigFile, mSaved)
+        If mSaved Is Nothing Then File.Delete(ConfigFile) Else File.WriteAllBytes(ConfigFile, mSaved)
     End Sub
 End Class
 
