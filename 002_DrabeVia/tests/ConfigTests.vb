@@ -20,6 +20,11 @@ Public Class ConfigTests
     End Sub
 
     <Fact>
+    Public Sub FolderNamesDropCharactersNotAllowedInFileNames()
+        Assert.Equal("DrabeVia", Globals.SanitizeFileName("Drabe/Via"))
+    End Sub
+
+    <Fact>
     Public Sub ConnectionStringsUseIntegratedSecurityOrUserAndPassword()
         With App.Configuration
             .SQLGalaxyTRACKDataSource = "core-db"

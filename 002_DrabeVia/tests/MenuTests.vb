@@ -32,8 +32,10 @@ Public Class MenuTests
     Public Sub FirstRunSeedsTheSettingsPassword()
         App.Configuration.InstalledResourceCode = ""
         Dim menu = ShowMenu()
-        Assert.Equal(Security.EncryptStringSHA256("CS-08784"), App.Configuration.InstalledResourceCode)
-        Assert.Contains(App.Configuration.InstalledResourceCode, File.ReadAllText(ConfigFile))
+        Dim stored As String = App.Configuration.InstalledResourceCode
+        Assert.NotEqual(Security.EncryptStringSHA256("CS-08784"), stored)
+        Assert.Equal(stored, Security.EncryptStringSHA256("CS-08784", stored))
+        Assert.Contains(stored, File.ReadAllText(ConfigFile))
         menu.Close()
     End Sub
 
@@ -93,6 +95,9 @@ Public Class MenuTests
         WithDialogs(answer, clickSettings)
         Assert.Equal("RG950-OK", App.Configuration.RFIDSerialNumber)
         Assert.DoesNotContain("RG950-Cancel", File.ReadAllText(ConfigFile))
+        ' A hash kept by an older file, an unsalted SHA-256 of "s3cret", still opens the settings.
+        App.Configuration.InstalledResourceCode = "1ec1c26b50d5d3c58d9583181af8076655fe00756bf7285940ba3670f99fcba0"
+        Assert.Equal({"frmEnterPassword", "frmOptions"}, WithDialogs(answer, clickSettings))
         menu.Close()
     End Sub
 

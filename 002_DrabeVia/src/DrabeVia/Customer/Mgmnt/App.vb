@@ -51,10 +51,10 @@ Friend Module Globals
     End Function
 
     Public Function SanitizeFileName(name As String) As String
-        Return ReplaceInvalidFileNameChars(name, CChar(String.Empty))
+        Return ReplaceInvalidFileNameChars(name, String.Empty)
     End Function
 
-    Public Function ReplaceInvalidFileNameChars(filename As String, replaceWith As Char) As String
+    Public Function ReplaceInvalidFileNameChars(filename As String, replaceWith As String) As String
         ' Replaces every invalid character in one pass per character of the invalid set.
         Return System.IO.Path.GetInvalidFileNameChars().Aggregate(filename, Function(current, c) current.Replace(c.ToString(), replaceWith))
     End Function

@@ -26,9 +26,10 @@ Namespace DrabeVia.Customer.Mgmnt
             lblVersion.Text = $"Version: {My.Application.Info.Version.ToString}"
 
             ' The settings password is checked against this stored value, so it is seeded only
-            ' when empty and written at once; a non-empty value is never overwritten here.
+            ' when empty, from the DefaultSettingsPassword setting, and written at once; a
+            ' non-empty value is never overwritten here.
             If String.IsNullOrEmpty(App.Configuration.InstalledResourceCode) Then
-                App.Configuration.InstalledResourceCode = Security.EncryptStringSHA256("CS-08784")
+                App.Configuration.InstalledResourceCode = Security.EncryptStringSHA256(System.Configuration.ConfigurationManager.AppSettings("DefaultSettingsPassword"))
                 App.Configuration.Write()
             End If
 
@@ -63,7 +64,7 @@ Namespace DrabeVia.Customer.Mgmnt
                 Dim Complete = False
                 Using FrmPassword As New frmEnterPassword
                     If FrmPassword.ShowDialog() = DialogResult.OK Then
-                        If Security.EncryptStringSHA256(FrmPassword.Password) = EncryptedValidPassword Then
+                        If Security.EncryptStringSHA256(FrmPassword.Password, EncryptedValidPassword) = EncryptedValidPassword Then
                             Complete = True
                         Else
                             MessageBox.Show("Password is incorrect", "DrabeVia", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
