@@ -30,7 +30,7 @@ Public Const NumBits As Integer = 128
  Private Const Tag_Type_Pattern_RE As String = "^(1[0-5]|[0-9])$"
 
 
- Private Const Color_Code_Pattern_RE As String = "^(10[0-2][0-3]|[0-9]{3}|[0-9]{2}|[0-9])$"
+ Private Const Color_Code_Pattern_RE As String = "^(10[0-1][0-9]|102[0-3]|[0-9]{3}|[0-9]{2}|[0-9])$"
 
 
  Private Const Style_Code_Pattern_RE As String = "^(12[0-7]|1[0-1][0-9]|[1-9][0-9]|[0-9])$"
@@ -325,10 +325,10 @@ Public Const MaxAsmblyPreValue As ULong = &H3E7
 Public Const MaxAsmblyPreLength As ULong = 3
 Property AssemblyPrefix As UShort
    Get
-      Return CUInt(GetEPCField(EPCFields(26), 37, 28, MinAsmblyPreValue, MaxJobPreValue))
+      Return CUInt(GetEPCField(EPCFields(26), 37, 28, MinAsmblyPreValue, MaxAsmblyPreValue))
    End Get
    Set(value As UShort)
-      SetEPCField(EPCFields(26), 37, 28, MinAsmblyPreValue, MaxJobPreValue, value)
+      SetEPCField(EPCFields(26), 37, 28, MinAsmblyPreValue, MaxAsmblyPreValue, value)
    End Set
 End Property
 
@@ -434,7 +434,7 @@ End Function
      If ValidTag Then _
           ValidTag = IsJobSuffix1Valid(GetEPCField(EPCFields(24), 52, 45, 8, AddressOf DecodeJobSuffix1))    ' Job_Suffix_1
      If ValidTag Then ValidTag = IsEPCFieldInRange(EPCFields(25), 44, 38, MinJobSuf2Value, MaxJobSuf2Value) ' Job_Suffix_2
-     If ValidTag Then ValidTag = IsEPCFieldInRange(EPCFields(26), 37, 28, MinAsmblyPreValue, MaxJobPreValue) ' Assembly_Prefix
+     If ValidTag Then ValidTag = IsEPCFieldInRange(EPCFields(26), 37, 28, MinAsmblyPreValue, MaxAsmblyPreValue) ' Assembly_Prefix
      If ValidTag Then _
           ValidTag = IsAssemblySuffixValid(GetEPCField(EPCFields(27), 27, 20, 8, AddressOf DecodeAssemblySuffix))  'Assembly_Suffix
      If ValidTag Then _
@@ -448,7 +448,8 @@ Public Function isTagValid(ByVal DorreLioTag As DorreLio128) As Boolean
      Dim tmp As UShort
      ValidTag = True
      tmp = DorreLioTag.TagType
-   ' Values are checked as unpadded decimal text against the URI field patterns.
+   ' Values are checked as decimal text against the URI field patterns, padded with zeros
+   ' where a pattern takes a fixed number of digits.
    ValidTag = Regex.IsMatch(tmp.ToString, Tag_Type_Pattern_RE) ' validate tag type
    If ValidTag Then
          tmp = DorreLioTag.ColorCode
@@ -461,7 +462,7 @@ Public Function isTagValid(ByVal DorreLioTag As DorreLio128) As Boolean
 
    If ValidTag Then
          tmp = DorreLioTag.HeightIN
-       ValidTag = Regex.IsMatch(tmp.ToString, Height_IN_Pattern_RE) 'validate Height in inches
+       ValidTag = Regex.IsMatch(tmp.ToString.PadLeft(3, "0"), Height_IN_Pattern_RE) 'validate Height in inches
    End If
    If ValidTag Then
          tmp = DorreLioTag.Height32nd
@@ -469,7 +470,7 @@ Public Function isTagValid(ByVal DorreLioTag As DorreLio128) As Boolean
    End If
    If ValidTag Then
          tmp = DorreLioTag.WidthIN
-       ValidTag = Regex.IsMatch(tmp.ToString, Width_IN_Pattern_RE) 'validate Width in inches
+       ValidTag = Regex.IsMatch(tmp.ToString.PadLeft(3, "0"), Width_IN_Pattern_RE) 'validate Width in inches
    End If
    If ValidTag Then
          tmp = DorreLioTag.Width32nd
@@ -491,13 +492,13 @@ Public Function isTagValid(ByVal DorreLioTag As DorreLio128) As Boolean
 
      If ValidTag Then
          tmp = DorreLioTag.AssemblyPrefix
-         ValidTag = Regex.IsMatch(tmp.ToString, Assembly_Prefix_Pattern_RE) 'Assembly_Prefix
+         ValidTag = Regex.IsMatch(tmp.ToString.PadLeft(3, "0"), Assembly_Prefix_Pattern_RE) 'Assembly_Prefix
      End If
 
      If ValidTag Then _
-          ValidTag = IsAssemblySuffixValid(GetEPCField(EPCFields(27), 27, 20, 8, AddressOf DecodeAssemblySuffix))
+          ValidTag = IsAssemblySuffixValid(DorreLioTag.AssemblySuffix)
 
-     If ValidTag Then ValidTag = Regex.IsMatch(DorreLioTag.Component.ToString, Component_Pattern_RE) 'Component
+     If ValidTag Then ValidTag = Regex.IsMatch(DorreLioTag.Component.ToString.PadLeft(6, "0"), Component_Pattern_RE) 'Component
 
      Return ValidTag
  End Function
@@ -701,7 +702,8 @@ Public Shared Function IsValidGen2PC(ByVal Gen2PC As UShort) As Boolean
      Else
         Dim afiValue As Byte = Functions.GetAFIFromPC(Gen2PC)
          Try
-             AFIToFilterValue(afiValue)
+             ' Only the AFIs that the constructor accepts, 0x08 to 0x0A.
+             If AFIToFilterValue(afiValue) > FilterValues.Pallet OrElse FilterValueToAFI(AFIToFilterValue(afiValue)) <> afiValue Then Return False
          Catch ex As Exception
              Return False
          End Try

@@ -79,6 +79,7 @@ Public Class DorreLio128Tests
         Dim tag = NewTag()
         Assert.Throws(Of EPCFieldOutOfRangeException)(Sub() tag.Component = 1000000UI)
         Assert.Throws(Of EPCFieldOutOfRangeException)(Sub() tag.JobSuffix2 = 0US)
+        Assert.Throws(Of EPCFieldOutOfRangeException)(Sub() tag.AssemblyPrefix = 1000US)
         Assert.Throws(Of EPCFieldOutOfRangeException)(Sub() tag.TagType = 0S)
         Assert.Throws(Of EPCFieldOutOfRangeException)(Sub() tag.Reserved_1 = 1US)
         Assert.Throws(Of EPCFieldOutOfRangeException)(Sub() tag.JobSuffix1 = "AB")
@@ -92,8 +93,8 @@ Public Class DorreLio128Tests
     Public Sub Validates()
         Dim tag = NewTag()
         Assert.True(tag.IsValid())
-        ' isTagValid checks the unpadded values against the URI patterns: height 34 is not three digits.
-        Assert.False(tag.isTagValid(tag))
+        ' Height 34, width 18, assembly 3 and component 15 meet the fixed-digit URI patterns once padded.
+        Assert.True(tag.isTagValid(tag))
         Assert.True(tag.isTagValid(DorreLio128.ParseTagEncodingURI("dorrelio-128:2.3.1023.127.999.31.999.31.131071.Z.127.999.Z.999999")))
         Assert.True(tag.IsAssemblySuffixValid("Q"))
         Assert.False(tag.IsAssemblySuffixValid(""))
@@ -102,6 +103,9 @@ Public Class DorreLio128Tests
         Assert.False(tag.IsJobSuffix1Valid("7"))
         Dim noComponent = DorreLio128.TryConvertRawURItoDorreLio128("urn:epc:raw:128.x08.x" & Epc.Substring(0, 31) & "0")
         Assert.False(noComponent.IsValid())
+        ' The argument's assembly suffix is checked, not that of the tag doing the checking.
+        Dim noAssemblySuffix = DorreLio128.TryConvertRawURItoDorreLio128("urn:epc:raw:128.x08.x1000605089009000054841C03000000F")
+        Assert.True(noAssemblySuffix.isTagValid(tag))
     End Sub
 
     <Fact>
