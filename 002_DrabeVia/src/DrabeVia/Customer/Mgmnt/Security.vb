@@ -13,19 +13,17 @@ Public NotInheritable Class Security
     ''' SHA-256 of older files, as lower-case hex, and is computed that way.
     ''' </summary>
     Public Shared Function EncryptStringSHA256(text As String, Optional stored As String = Nothing) As String
-        Dim parts As String() = If(stored, "").Split("$"c)
-        If stored IsNot Nothing AndAlso parts.Length <> 2 Then
-            Using sha As SHA256 = SHA256.Create()
-                Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "").ToLowerInvariant()
-            End Using
-        End If
         Dim salt(15) As Byte
         If stored Is Nothing Then
             Using rng As RandomNumberGenerator = RandomNumberGenerator.Create()
                 rng.GetBytes(salt)
             End Using
+        ElseIf stored.Contains("$") Then
+            salt = Convert.FromBase64String(stored.Split("$"c)(0))
         Else
-            salt = Convert.FromBase64String(parts(0))
+            Using sha As SHA256 = SHA256.Create()
+                Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "").ToLowerInvariant()
+            End Using
         End If
         Using kdf As New Rfc2898DeriveBytes(Encoding.UTF8.GetBytes(text), salt, 100000, HashAlgorithmName.SHA256)
             Return Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(kdf.GetBytes(32))
