@@ -265,16 +265,16 @@ Public Property JobNbr() As String
          ' ArgumentOutOfRangeException.
          dash_pos = JobNumber.IndexOf("-")
          length = JobNumber.Length()
-         Dim tmp As String = JobNumber.Substring(dash_pos + 1, length - (dash_pos + 1))
+         Dim suffix As String = JobNumber.Substring(dash_pos + 1, length - (dash_pos + 1))
          JobPrefix = JobNumber.Substring(0, dash_pos)
          ' An all-digit tail sets only JobSuffix2 and leaves JobSuffix1 unchanged; "0042-B7"
          ' sets prefix 42, letter B and number 7.
-         If IsNumeric(tmp) Then
-             JobSuffix2 = CType(tmp, Integer)
+         If IsNumeric(suffix) Then
+             JobSuffix2 = CType(suffix, Integer)
          Else
-             JobSuffix1 = tmp.Substring(0, 1)
-             If IsNumeric(tmp.Substring(1)) Then
-                 JobSuffix2 = CType((tmp.Substring(1)), Integer)
+             JobSuffix1 = suffix.Substring(0, 1)
+             If IsNumeric(suffix.Substring(1)) Then
+                 JobSuffix2 = CType(suffix.Substring(1), Integer)
              End If
          End If
      End Set
@@ -375,7 +375,7 @@ Public ReadOnly Property UniqueID As String
          Dim Comp As Integer = CUInt(GetEPCField(EPCFields(28), 19, 0, MinComponentValue, MaxComponentValue))
          ' Parts are joined without separators, and only the job number is padded: job 42,
          ' number 7, assembly 3, suffix A and component 15 give "42073A15".
-         Return JobPrefix.ToString() & JobSuffix & AsmblyPre.ToString() & AsmblySuf.ToString() & Comp.ToString()
+         Return JobPre.ToString() & JobSuffix & AsmblyPre.ToString() & AsmblySuf & Comp.ToString()
      End Get
  End Property
 
@@ -445,36 +445,28 @@ End Function
 
 Public Function isTagValid(ByVal DorreLioTag As DorreLio128) As Boolean
      Dim ValidTag As Boolean
-     Dim tmp As UShort
      ValidTag = True
-     tmp = DorreLioTag.TagType
    ' Values are checked as decimal text against the URI field patterns, padded with zeros
    ' where a pattern takes a fixed number of digits.
-   ValidTag = Regex.IsMatch(tmp.ToString, Tag_Type_Pattern_RE) ' validate tag type
+   ValidTag = Regex.IsMatch(DorreLioTag.TagType.ToString, Tag_Type_Pattern_RE) ' validate tag type
    If ValidTag Then
-         tmp = DorreLioTag.ColorCode
-       ValidTag = Regex.IsMatch(tmp.ToString, Color_Code_Pattern_RE)  'validate Color code
+       ValidTag = Regex.IsMatch(DorreLioTag.ColorCode.ToString, Color_Code_Pattern_RE)  'validate Color code
    End If
    If ValidTag Then
-         tmp = DorreLioTag.StyleCode
-       ValidTag = Regex.IsMatch(tmp.ToString, Style_Code_Pattern_RE) 'validate Style code
+       ValidTag = Regex.IsMatch(DorreLioTag.StyleCode.ToString, Style_Code_Pattern_RE) 'validate Style code
    End If
 
    If ValidTag Then
-         tmp = DorreLioTag.HeightIN
-       ValidTag = Regex.IsMatch(tmp.ToString.PadLeft(3, "0"), Height_IN_Pattern_RE) 'validate Height in inches
+       ValidTag = Regex.IsMatch(DorreLioTag.HeightIN.ToString.PadLeft(MaxHeightINLength, "0"), Height_IN_Pattern_RE) 'validate Height in inches
    End If
    If ValidTag Then
-         tmp = DorreLioTag.Height32nd
-       ValidTag = Regex.IsMatch(tmp.ToString, Height_32nd_Pattern_RE) 'validate Height in 32nds
+       ValidTag = Regex.IsMatch(DorreLioTag.Height32nd.ToString, Height_32nd_Pattern_RE) 'validate Height in 32nds
    End If
    If ValidTag Then
-         tmp = DorreLioTag.WidthIN
-       ValidTag = Regex.IsMatch(tmp.ToString.PadLeft(3, "0"), Width_IN_Pattern_RE) 'validate Width in inches
+       ValidTag = Regex.IsMatch(DorreLioTag.WidthIN.ToString.PadLeft(MaxWidthINLength, "0"), Width_IN_Pattern_RE) 'validate Width in inches
    End If
    If ValidTag Then
-         tmp = DorreLioTag.Width32nd
-         ValidTag = Regex.IsMatch(tmp.ToString, Width_32nd_Pattern_RE) 'Width_32nd
+         ValidTag = Regex.IsMatch(DorreLioTag.Width32nd.ToString, Width_32nd_Pattern_RE) 'Width_32nd
      End If
      If ValidTag Then ValidTag = Regex.IsMatch(DorreLioTag.JobPrefix.ToString, Job_Prefix_Pattern_RE) 'Job_Prefix
      If ValidTag Then
@@ -486,19 +478,17 @@ Public Function isTagValid(ByVal DorreLioTag As DorreLio128) As Boolean
      End If
 
      If ValidTag Then
-         tmp = DorreLioTag.JobSuffix2
-         ValidTag = Regex.IsMatch(tmp.ToString, Job_Suffix_2_Pattern_RE) 'Job_Suffix_2
+         ValidTag = Regex.IsMatch(DorreLioTag.JobSuffix2.ToString, Job_Suffix_2_Pattern_RE) 'Job_Suffix_2
      End If
 
      If ValidTag Then
-         tmp = DorreLioTag.AssemblyPrefix
-         ValidTag = Regex.IsMatch(tmp.ToString.PadLeft(3, "0"), Assembly_Prefix_Pattern_RE) 'Assembly_Prefix
+         ValidTag = Regex.IsMatch(DorreLioTag.AssemblyPrefix.ToString.PadLeft(MaxAsmblyPreLength, "0"), Assembly_Prefix_Pattern_RE) 'Assembly_Prefix
      End If
 
      If ValidTag Then _
           ValidTag = IsAssemblySuffixValid(DorreLioTag.AssemblySuffix)
 
-     If ValidTag Then ValidTag = Regex.IsMatch(DorreLioTag.Component.ToString.PadLeft(6, "0"), Component_Pattern_RE) 'Component
+     If ValidTag Then ValidTag = Regex.IsMatch(DorreLioTag.Component.ToString.PadLeft(MaxcomponentLength, "0"), Component_Pattern_RE) 'Component
 
      Return ValidTag
  End Function
@@ -641,10 +631,10 @@ Public Shared Function ParseTagEncodingURI(Uri As String) As DorreLio128
         Dim WidthIN As UShort = CType(vals(6), UInteger)
         Dim Width32nd As UInteger = CType(vals(7), UInteger)
         Dim JobPrefix As UInteger = CType(vals(8), UInteger)
-        Dim JobSuffix1 As String = CType(vals(9), String)
+        Dim JobSuffix1 As String = vals(9)
         Dim JobSuffix2 As UShort = CType(vals(10), UInteger)
         Dim AssemblyPrefix As UShort = CType(vals(11), UInteger)
-        Dim AssemblySuffix As String = CType(vals(12), String)
+        Dim AssemblySuffix As String = vals(12)
         Dim Component As UInteger = CType(vals(13), UInteger)
 
          Try
@@ -735,7 +725,7 @@ Protected Shared Function DecodeJobSuffix1(ByVal EncodedJobSfx As Byte()) As Str
      If EncodedJobSfx Is Nothing Then
          Return String.Empty
      End If
-   If CDec(EncodedJobSfx.Length) > 1 Then
+   If EncodedJobSfx.Length > 1 Then
      Throw New EPCFieldOutOfRangeException(EncodingScheme, "JobSuffix1", EncodedJobSfx, MinJobSuf1Value, MaxJobSuf1Value)
      Else
       Dim builder As String = String.Empty
@@ -765,7 +755,7 @@ Protected Shared Function DecodeJobSuffix1(ByVal EncodedJobSfx As Byte()) As Str
  End Function
 
 Protected Shared Function EncodeJobSuffix1(ByVal JobSuffix1 As String) As Byte()
-   If CDec(JobSuffix1.Length) > 1 Then ' needs to encode to a single byte; that byte may = 0
+   If JobSuffix1.Length > 1 Then ' needs to encode to a single byte; that byte may = 0
       Throw New EPCFieldOutOfRangeException(EncodingScheme, "JobSuffix1", JobSuffix1, 0, MaxJobSuf1Length)
      End If
      ' An empty string is allowed and encodes to no bytes; Nothing is not, since Length is read
@@ -786,7 +776,7 @@ End Function
          Throw New EPCFieldInvalidException(EncodingScheme, "AssemblySuffix", EncodedAsmblySfx, "AssemblySuffix field is blank")
      End If
 
-     If CDec(EncodedAsmblySfx.Length) > 1 Then
+     If EncodedAsmblySfx.Length > 1 Then
          Throw New EPCFieldOutOfRangeException(EncodingScheme, "AssemblySuffix", EncodedAsmblySfx, 1, EncodedAsmblySfx)
 
      Else
@@ -811,7 +801,7 @@ End Function
  End Function
 
 Protected Shared Function EncodeAssemblySuffix(ByVal AssemblySuffix As String) As Byte()
-   If CDec(AssemblySuffix.Length) > 1 Then   ' needs to encode to a single byte; that byte may = 0
+   If AssemblySuffix.Length > 1 Then   ' needs to encode to a single byte; that byte may = 0
       Throw New EPCFieldOutOfRangeException(EncodingScheme, "AssemblySuffix", AssemblySuffix, 0, MaxAsmblySufLength)
    End If
    ' The letter is mandatory: an empty string fails the pattern, unlike JobSuffix1.

@@ -60,7 +60,6 @@ Friend Module Globals
     End Function
 
     Friend Function GetGalaxyTrackConnectionString() As String
-        Dim lconstr As New SqlClient.SqlConnectionStringBuilder()
         Return BuildConnectionString(
             App.Configuration.SQLGalaxyTRACKDataSource,
             App.Configuration.SQLGalaxyTRACKInitialCatalog,
@@ -70,7 +69,6 @@ Friend Module Globals
     End Function
 
     Friend Function GetCustomerConnectionString() As String
-        Dim lconstr As New SqlClient.SqlConnectionStringBuilder()
         Return BuildConnectionString(
             App.Configuration.SQLCustomerDataSource,
             App.Configuration.SQLCustomerInitialCatalog,
