@@ -45,8 +45,8 @@ Public Class clsIntelliLockLicense
     Public Sub DisplayHardwareKey()
         ' Refreshes the shared ValidationCode before the box is shown.
         Call GetValidationCode()
-        Dim blah As New illAboutBox()
-        blah.Show()
+        Dim aboutBox As New illAboutBox()
+        aboutBox.Show()
     End Sub
 
     ''' <summary>

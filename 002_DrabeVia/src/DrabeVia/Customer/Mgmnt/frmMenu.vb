@@ -96,7 +96,7 @@ Namespace DrabeVia.Customer.Mgmnt
             End Try
         End Sub
 
-        Private Sub btnReporting_Click(sender As Object, e As EventArgs) Handles btnAssetTracking.Click
+        Private Sub btnAssetTracking_Click(sender As Object, e As EventArgs) Handles btnAssetTracking.Click
             ' mCoreCtrl is Nothing if InitializeCoreControl failed, and the report form receives
             ' it as it is.
             Using ReportForm As New FrmReport(mCoreCtrl)
